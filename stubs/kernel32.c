@@ -40,10 +40,13 @@ int MapViewOfFile(int handle, int access, int offsetHigh, int offsetLow, int byt
         if (at == MAP_FAILED)
             continue;
         if (at != (void *)hint) { munmap(at, bytes); continue; }
+        int i = 0;
         pthread_mutex_lock(&views_lock);
-        for (int i = 0; i < 64; i++)
-            if (!views[i].at) { views[i].at = at; views[i].bytes = bytes; break; }
+        while (i < 64 && views[i].at)
+            i++;
+        if (i < 64) { views[i].at = at; views[i].bytes = bytes; }
         pthread_mutex_unlock(&views_lock);
+        if (i == 64) { munmap(at, bytes); return 0; } /* no room to remember it for UnmapViewOfFile */
         return (int)hint;
     }
     return 0;
