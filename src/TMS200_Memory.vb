@@ -16,14 +16,14 @@ Public Class TMS200_Memory
     Private Declare Function MapViewOfFile Lib "kernel32" (ByVal hFileMapping0biect _
             As Integer, ByVal dwDesiredAccess As Integer, ByVal dwFileOffsetHigh As _
             Integer, ByVal dwFileOffsetLow As Integer, _
-            ByVal dwNumberOfBytesToMan As Integer) As Integer
+            ByVal dwNumberOfBytesToMan As Integer) As IntPtr
 
     Private Declare Function OpenFileMapping Lib "kernel32" Alias _
             "OpenFileMappingA" (ByVal dwDesiredAccess As Integer, ByVal _
             bInheritHandle As Boolean, ByVal lpName As String) As Integer
 
     Private Declare Function UnmapViewOfFile Lib "kernel32" _
-            (ByVal lpBaseAddress As Integer) As Integer
+            (ByVal lpBaseAddress As IntPtr) As Integer
 
     Private Declare Function CloseHandle Lib "kernel32" (ByVal hObiect As Integer) As _
             Integer
@@ -62,7 +62,7 @@ Public Class TMS200_Memory
         Dim OutStructure(100) As Byte
         Dim NewHandle As Integer
         Dim Test As Integer
-        Dim SMData As Integer
+        Dim SMData As IntPtr
 
         Dim vie As String
 
@@ -75,7 +75,7 @@ Public Class TMS200_Memory
         NewHandle = OpenFileMapping(FILE_MAP_READ, False, strSM)
         If NewHandle And Not (GetLastError = ERROR_ALREADY_EXISTS) Then
             SMData = MapViewOfFile(NewHandle, FILE_MAP_READ, 0, 0, UBound(OutStructure) + 1)
-            If SMData Then
+            If SMData <> IntPtr.Zero Then
                 Runtime.InteropServices.Marshal.Copy((SMData), OutStructure, 0, UBound(OutStructure) + 1)
                 ' Released right after the copy; the text is built from the managed array.
                 UnmapViewOfFile(SMData)

@@ -27,37 +27,32 @@ int OpenFileMappingA(int access, int inherit, const char *name)
     return fd > 0 ? fd : 0;
 }
 
-/* The caller keeps the address in a 32-bit Integer, so the view is placed below 2 GiB. */
-int MapViewOfFile(int handle, int access, int offsetHigh, int offsetLow, int bytes)
+void *MapViewOfFile(int handle, int access, int offsetHigh, int offsetLow, int bytes)
 {
     off_t offset = (off_t)(uint32_t)offsetHigh << 32 | (uint32_t)offsetLow;
     long page = sysconf(_SC_PAGESIZE);
     struct stat st;
     if (bytes <= 0 || fstat(handle, &st) || offset + bytes > (st.st_size + page - 1) / page * page)
-        return 0; /* past the object's last page a read would fault */
-    for (uintptr_t hint = 0x10000000; hint + bytes <= 0x80000000u; hint += 0x1000000) {
-        void *at = mmap((void *)hint, bytes, PROT_READ, MAP_SHARED | MAP_FIXED_NOREPLACE, handle, offset);
-        if (at == MAP_FAILED)
-            continue;
-        if (at != (void *)hint) { munmap(at, bytes); continue; }
-        int i = 0;
-        pthread_mutex_lock(&views_lock);
-        while (i < 64 && views[i].at)
-            i++;
-        if (i < 64) { views[i].at = at; views[i].bytes = bytes; }
-        pthread_mutex_unlock(&views_lock);
-        if (i == 64) { munmap(at, bytes); return 0; } /* no room to remember it for UnmapViewOfFile */
-        return (int)hint;
-    }
-    return 0;
+        return NULL; /* past the object's last page a read would fault */
+    void *at = mmap(NULL, bytes, PROT_READ, MAP_SHARED, handle, offset);
+    if (at == MAP_FAILED)
+        return NULL;
+    int i = 0;
+    pthread_mutex_lock(&views_lock);
+    while (i < 64 && views[i].at)
+        i++;
+    if (i < 64) { views[i].at = at; views[i].bytes = bytes; }
+    pthread_mutex_unlock(&views_lock);
+    if (i == 64) { munmap(at, bytes); return NULL; } /* no room to remember it for UnmapViewOfFile */
+    return at;
 }
 
-int UnmapViewOfFile(int address)
+int UnmapViewOfFile(void *address)
 {
     int done = 0;
     pthread_mutex_lock(&views_lock);
     for (int i = 0; i < 64 && !done; i++)
-        if (views[i].at == (void *)(uintptr_t)address) {
+        if (views[i].at == address) {
             done = munmap(views[i].at, views[i].bytes) == 0;
             views[i].at = NULL;
         }

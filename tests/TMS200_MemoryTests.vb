@@ -12,6 +12,7 @@ Public Class TMS200_MemoryTests
         Dim Name As String = "TMS200_Test_" & Guid.NewGuid().ToString("N")
         IO.File.WriteAllText("/dev/shm/" & Name, "  TMS200 READY")
         Try
+            ' In this 64-bit process the view lies above 4 GiB: a 32-bit address crashes the host.
             Assert.Equal("TMS200 READY" & New String(Chr(0), 87), Memory.Read(Name))
         Finally
             IO.File.Delete("/dev/shm/" & Name)
