@@ -13,10 +13,10 @@ End Interface
 Public Class TMS200_Memory
     Implements ITMS200_Memory
 
-    Private Declare Function MapViewOfFile Lib "kernel32" (ByVal hFileMapping0biect _
+    Private Declare Function MapViewOfFile Lib "kernel32" (ByVal hFileMappingObject _
             As Integer, ByVal dwDesiredAccess As Integer, ByVal dwFileOffsetHigh As _
             Integer, ByVal dwFileOffsetLow As Integer, _
-            ByVal dwNumberOfBytesToMan As Integer) As IntPtr
+            ByVal dwNumberOfBytesToMap As Integer) As IntPtr
 
     Private Declare Function OpenFileMapping Lib "kernel32" Alias _
             "OpenFileMappingA" (ByVal dwDesiredAccess As Integer, ByVal _
@@ -25,7 +25,7 @@ Public Class TMS200_Memory
     Private Declare Function UnmapViewOfFile Lib "kernel32" _
             (ByVal lpBaseAddress As IntPtr) As Integer
 
-    Private Declare Function CloseHandle Lib "kernel32" (ByVal hObiect As Integer) As _
+    Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As Integer) As _
             Integer
 
     Private Declare Function GetLastError Lib "kernel32" () As Integer
