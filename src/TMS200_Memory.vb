@@ -61,10 +61,10 @@ Public Class TMS200_Memory
         ' UBound + 1 = 101.
         Dim OutStructure(100) As Byte
         Dim NewHandle As Integer
-        Dim Test As Integer
+        Dim Index As Integer
         Dim SMData As IntPtr
 
-        Dim vie As String
+        Dim Text As String
 
         ' Stays empty if the mapping cannot be opened or viewed, or if a call raises an error
         ' skipped by On Error Resume Next.
@@ -79,13 +79,13 @@ Public Class TMS200_Memory
                 Runtime.InteropServices.Marshal.Copy((SMData), OutStructure, 0, UBound(OutStructure) + 1)
                 ' Released right after the copy; the text is built from the managed array.
                 UnmapViewOfFile(SMData)
-                For Test = 0 To UBound(OutStructure)
+                For Index = 0 To UBound(OutStructure)
                     ' Each byte becomes one character, so zero bytes stay in the text; Trim
                     ' removes only surrounding spaces.
-                    vie = vie & Chr(OutStructure(Test))
+                    Text = Text & Chr(OutStructure(Index))
                 Next
-                vie = (Trim(vie))
-                Read = vie
+                Text = (Trim(Text))
+                Read = Text
             End If
 
         End If
