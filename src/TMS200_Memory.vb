@@ -76,7 +76,7 @@ Public Class TMS200_Memory
         If NewHandle And Not (GetLastError = ERROR_ALREADY_EXISTS) Then
             SMData = MapViewOfFile(NewHandle, FILE_MAP_READ, 0, 0, UBound(OutStructure) + 1)
             If SMData <> IntPtr.Zero Then
-                Runtime.InteropServices.Marshal.Copy((SMData), OutStructure, 0, UBound(OutStructure) + 1)
+                Marshal.Copy(SMData, OutStructure, 0, UBound(OutStructure) + 1)
                 ' Released right after the copy; the text is built from the managed array.
                 UnmapViewOfFile(SMData)
                 For Index = 0 To UBound(OutStructure)
@@ -84,7 +84,7 @@ Public Class TMS200_Memory
                     ' removes only surrounding spaces.
                     Text = Text & Chr(OutStructure(Index))
                 Next
-                Text = (Trim(Text))
+                Text = Trim(Text)
                 Read = Text
             End If
 
