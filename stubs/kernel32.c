@@ -10,8 +10,10 @@
 #include <sys/stat.h>
 #include <unistd.h>
 
+#define MAX_VIEWS 64
+
 static __thread int last_error;
-static struct { void *at; size_t bytes; } views[64];
+static struct { void *at; size_t bytes; } views[MAX_VIEWS];
 static pthread_mutex_t views_lock = PTHREAD_MUTEX_INITIALIZER;
 
 int GetLastError(void) { return last_error; }
@@ -39,11 +41,11 @@ void *MapViewOfFile(int handle, int access, int offsetHigh, int offsetLow, int b
         return NULL;
     int i = 0;
     pthread_mutex_lock(&views_lock);
-    while (i < 64 && views[i].at)
+    while (i < MAX_VIEWS && views[i].at)
         i++;
-    if (i < 64) { views[i].at = at; views[i].bytes = bytes; }
+    if (i < MAX_VIEWS) { views[i].at = at; views[i].bytes = bytes; }
     pthread_mutex_unlock(&views_lock);
-    if (i == 64) { munmap(at, bytes); return NULL; } /* no room to remember it for UnmapViewOfFile */
+    if (i == MAX_VIEWS) { munmap(at, bytes); return NULL; } /* no room to remember it for UnmapViewOfFile */
     return at;
 }
 
@@ -51,7 +53,7 @@ int UnmapViewOfFile(void *address)
 {
     int done = 0;
     pthread_mutex_lock(&views_lock);
-    for (int i = 0; i < 64 && !done; i++)
+    for (int i = 0; i < MAX_VIEWS && !done; i++)
         if (views[i].at == address) {
             done = munmap(views[i].at, views[i].bytes) == 0;
             views[i].at = NULL;
